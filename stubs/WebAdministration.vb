@@ -1,0 +1,45 @@
+' Stand-in for IIS's Microsoft.Web.Administration, which NuGet does not serve. Its one pool, named as
+' the ReportingApplicationPool setting says, stands for the running application: recycling it
+' unloads the application, which starts again on the next request.
+Imports System.Configuration
+Imports System.Web
+
+Namespace Microsoft.Web.Administration
+
+    Public Enum ObjectState
+        Starting
+        Started
+        Stopping
+        Stopped
+        Unknown
+    End Enum
+
+    Public Class ApplicationPool
+        Public Property Name As String
+        Public Property State As ObjectState = ObjectState.Started
+
+        Public Sub Recycle()
+            HttpRuntime.UnloadAppDomain()
+        End Sub
+
+        Public Function Start() As ObjectState
+            Recycle()
+            State = ObjectState.Started
+            Return State
+        End Function
+    End Class
+
+    Public Class ApplicationPoolCollection
+        Default Public ReadOnly Property Item(name As String) As ApplicationPool
+            Get
+                If String.IsNullOrEmpty(name) OrElse name <> ConfigurationManager.AppSettings("ReportingApplicationPool") Then Return Nothing
+                Return New ApplicationPool With {.Name = name}
+            End Get
+        End Property
+    End Class
+
+    Public Class ServerManager
+        Public ReadOnly Property ApplicationPools As New ApplicationPoolCollection
+    End Class
+
+End Namespace
