@@ -1285,7 +1285,7 @@ Partial Class SiteViewBrowseReport
         Try
             CreateExcel(cntrlist, lngStoreNo)
         Catch ex As Exception
-            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "HidePrint()", True)
+            ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "HidePrint();", True)
             Throw New Exception(ex.Message)
         End Try
     End Sub

@@ -122,7 +122,7 @@ Partial Public Class SiteViewBrowseReport
         End If
 
         ' The result goes back as JSON to the page's ExportExcel script function.
-        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "ExportExcel(" & JsonConvert.SerializeObject(Response) & ")", True)
+        ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "ExportExcel(" & JsonConvert.SerializeObject(Response) & ");", True)
     End Sub
 #End Region
 

@@ -66,7 +66,7 @@ Partial Public Class SiteViewBrowseReport
                     If objResponse.IsSuccess Then
                         ' The whole export response is serialized to JSON and passed to the
                         ' client-side viewer script on page start.
-                        System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.[GetType](), "ajax", "ShowPDFViwer(" & Newtonsoft.Json.JsonConvert.SerializeObject(objResponse) & ")", True)
+                        System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.[GetType](), "ajax", "ShowPDFViwer(" & Newtonsoft.Json.JsonConvert.SerializeObject(objResponse) & ");", True)
                     Else
                         ' A failed export surfaces its ClientMessage through the catch block
                         ' below.

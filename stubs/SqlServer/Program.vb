@@ -138,9 +138,9 @@ Module Program
     End Sub
 
     Sub PreloginReply(w As BinaryWriter)
-        ' Options VERSION, ENCRYPTION (2: not supported), INSTOPT, THREADID, MARS, then their data.
-        Dim data As Byte() = {16, 0, 0, 0, 0, 0, 2, 0, 0, 0, 0, 0}
-        Dim lengths As Integer() = {6, 1, 1, 4, 0}
+        ' Options VERSION, ENCRYPTION (2: not supported), INSTOPT, THREADID, MARS (off), then their data.
+        Dim data As Byte() = {16, 0, 0, 0, 0, 0, 2, 0, 0, 0, 0, 0, 0}
+        Dim lengths As Integer() = {6, 1, 1, 4, 1}
         Dim offset = lengths.Length * 5 + 1
         For i = 0 To lengths.Length - 1
             w.Write(CByte(i))
