@@ -80,6 +80,10 @@ case "${1:-start}" in
     test)
         start
         trap stop EXIT
-        dotnet test tests/Tests.vbproj -nologo --logger "console;verbosity=normal" ;;
+        status=0
+        dotnet test tests/Tests.vbproj -nologo | tee "$RUN/test.log" || status=$?
+        summary=$(grep -oP 'Failed:\s*\K[0-9]+, Passed:\s*[0-9]+' "$RUN/test.log" | tail -1)
+        echo "${summary##* } passed, ${summary%%,*} failed"
+        exit $status ;;
     *) echo "usage: $0 start|stop|test" >&2; exit 2 ;;
 esac

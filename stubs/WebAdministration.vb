@@ -1,6 +1,7 @@
 ' Stand-in for IIS's Microsoft.Web.Administration, which NuGet does not serve. Its one pool, named as
 ' the ReportingApplicationPool setting says, stands for the running application: recycling it
-' unloads the application, which starts again on the next request.
+' unloads the application, which starts again on the next request. As IIS lets a recycled pool
+' finish its requests, the unload waits a moment for the running request to be answered.
 Imports System.Configuration
 Imports System.Web
 
@@ -19,7 +20,11 @@ Namespace Microsoft.Web.Administration
         Public Property State As ObjectState = ObjectState.Started
 
         Public Sub Recycle()
-            HttpRuntime.UnloadAppDomain()
+            Threading.ThreadPool.QueueUserWorkItem(
+                Sub(state)
+                    Threading.Thread.Sleep(500)
+                    HttpRuntime.UnloadAppDomain()
+                End Sub)
         End Sub
 
         Public Function Start() As ObjectState

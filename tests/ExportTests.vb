@@ -1,0 +1,122 @@
+''' <summary>
+''' Exporting the procedures' rows to Excel (ReportResult=2) and PDF (ReportResult=3).
+''' </summary>
+Public Class ExportTests
+    Private ReadOnly Site As New Site()
+
+    ' Each case: ReportFor, its query, the procedure it runs (and the name of its XML layout), and the
+    ' first cell of the procedure's first row for that query.
+    <Theory>
+    <InlineData("GRN_Browse", "GUID=0&ProjNo=1&SuppWise=true&FromDate=2024-04-01&ToDate=2024-04-30", "GRNSuppwise", "101")>
+    <InlineData("GRN_Browse", "GUID=0&ProjNo=1&SuppWise=false&FromDate=2024-04-01&ToDate=2024-04-30", "GRNItemwise", "201")>
+    <InlineData("GRN_PO", "SupplierId=0&MaterialNo=0&PoNo=0&MatCat=0&Tree_Id=&FromDate=2024-04-01&ToDate=2024-04-30&ProjNo=1&PoTypeId=0&Posr_no=0&Status=", "SitePOBrowse", "PO/24/001")>
+    <InlineData("GTN_Browse", "GUID=0&MaterialCat_Id=0&Material_Id=0&PO_No=0&DateType=0&GRN_Status=0&ProjNo=1&From_Date=2024-04-01&To_Date=2024-04-30", "GTNBrowse", "301")>
+    <InlineData("Issue_Browse", "challan_No=0&IsMaterialwisew=1&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueRegItemiwse", "401")>
+    <InlineData("Issue_Browse", "challan_No=0&IsMaterialwisew=0&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueReg", "411")>
+    <InlineData("Issue Requst Slip Browse ", "FromDate=2024-04-01&ToDate=2024-04-30&ViewMode=0&Projectno=1&Status=", "IssueReqSlipBrowse", "501")>
+    <InlineData("Material Return Browse", "ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30", "MatRetBrowse", "601")>
+    <InlineData("EwayBillBrowse", "FromDate=2024-04-01&ToDate=2024-04-30&IssGRN_Type=1&DateFilter=0&EWayBill_Id=0", "EWayBillBrowse", "331009871234")>
+    <InlineData("Requisition_Browse", "Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30&Status=&ExtraReq=false&Requisition=true", "SiteReqBrowseSumm", "701")>
+    <InlineData("Requisition_BrowseDetails", "Fromdate=2024-04-01&Todate=2024-04-30&IsSummariseprint=1&Projectno=1&ExtraReq=0&DateValues=0", "SiteReqDetailBrowseSumm", "711")>
+    <InlineData("Requisition_BrowseDetails", "Fromdate=2024-04-01&Todate=2024-04-30&IsSummariseprint=0&Projectno=1&ExtraReq=0&DateValues=0", "SiteReqDetailBrowse", "721")>
+    <InlineData("WC_Browse", "Projectno=1&ProjectName=Tower A&FromDate=2024-04-01&ToDate=2024-04-30&ContractorNo=0&UnBilled=false&LabourNo=0&WONO=0&ExecutedBy=0&Billed=false&Approved=false&UnApproved=false&WORevNo=0&WBSFilter_Treename=All&GUID=0", "WCBrowse", "801")>
+    <InlineData("Department_Labour_Browse", "ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&ApprovalStatusId=0&BillStatusId=0", "DeptLabourBrowse", "901")>
+    <InlineData("Stock_Browse", "ProjNo=1&MatCat=0&MatNo=0&StoreId=0", "StockBrowse", "1")>
+    <InlineData("MaterialTranReports", "Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "MaterialTrans", "1001")>
+    <InlineData("StockReports", "ReportId=1&GUID=0&Materialno=0&Storeno=1&Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "StockTransaction", "1")>
+    <InlineData("StockReports", "ReportId=2&GUID=0&Materialno=0&Storeno=1&Projectno=1&MatCatno=0&FromDate=2024-04-01&ToDate=2024-04-30", "StockRegister", "1")>
+    <InlineData("StockReports", "ReportId=3&GUID=0&Materialno=0&Storeno=1&Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "StockBackDated", "Tower A")>
+    <InlineData("StockReports", "ReportId=4&GUID=0&Materialno=0&Storeno=1&Projectno=1&ProjectName=Tower A&Days=30-60-90&FromDate=2024-04-01&ToDate=2024-04-30", "StockAgeing", "Tower A")>
+    <InlineData("Stock_Register_Contractor", "Projectno=1&Materialno=0&Contno=0&Storeno=0&FromDate=2024-04-01&ToDate=2024-04-30", "ContMatBrowse", "1")>
+    <InlineData("Stock_Summary", "Projectno=1&MatCatID=0&Storeno=0&FromDate=2024-04-01&ToDate=2024-04-30", "StockSummary", "1")>
+    <InlineData("Material_Reconcialation", "Projectno=1&Materialno=0&MatCatno=0&Storeno=0&FromDate=2024-04-01&ToDate=2024-04-30", "MatReconcilation", "1")>
+    <InlineData("Sales Order", "GUID=0&SO_Id=0&ProjectId=1&CusomerId=0&Status=0&FromDate=2024-04-01&ToDate=2024-04-30&MaterialId=0", "SOBrowse", "SO/24/001")>
+    <InlineData("Bill Browse", "ProjNo=1&Bill_Id=0&PartyId=0&Partytype=0&Status=0&FromDate=2024-04-01&ToDate=2024-04-30", "SalesBillBrowse", "INV/24/101")>
+    <InlineData("Quality_Check", "ProjNo=1&lib_no=0&Tree_id=&Status=&IsDatefilter=0&FromDate=2024-04-01&ToDate=2024-04-30", "QualityCheck", "1101")>
+    Public Sub ExportsTheProcedureRowsToExcel(reportFor As String, query As String, procedure As String, firstCell As String)
+        Dim files = Site.Response(Site.GetPage(2, reportFor, query), "ExportExcel").GetProperty("ExportExcelFileList")
+        Dim rows = Site.SheetRows(Site.Download(files(0).GetProperty("FileName").GetString()))
+        Assert.Equal(firstCell, rows(1)(0))
+        Assert.Contains(procedure, File.ReadAllText(Path.Combine(Site.Folder, "..", "run", "sqlserver.log")).Split(vbLf).Last(Function(l) l.StartsWith("RPC")))
+    End Sub
+
+    <Theory>
+    <InlineData("GRN_Browse", "GUID=0&ProjNo=1&SuppWise=true&FromDate=2024-04-01&ToDate=2024-04-30", "GRNSuppwise", "101")>
+    <InlineData("GRN_Browse", "GUID=0&ProjNo=1&SuppWise=false&FromDate=2024-04-01&ToDate=2024-04-30", "GRNItemwise", "201")>
+    <InlineData("GRN_PO", "SupplierId=0&MaterialNo=0&PoNo=0&MatCat=0&Tree_Id=&FromDate=2024-04-01&ToDate=2024-04-30&ProjNo=1&PoTypeId=0&Posr_no=0&Status=", "SitePOBrowse", "PO/24/001")>
+    <InlineData("GTN_Browse", "GUID=0&MaterialCat_Id=0&Material_Id=0&PO_No=0&DateType=0&GRN_Status=0&ProjNo=1&From_Date=2024-04-01&To_Date=2024-04-30", "GTNBrowse", "301")>
+    <InlineData("Issue_Browse", "challan_No=0&IsMaterialwisew=1&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueRegItemiwse", "401")>
+    <InlineData("Issue_Browse", "challan_No=0&IsMaterialwisew=0&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueReg", "411")>
+    <InlineData("Issue Requst Slip Browse ", "FromDate=2024-04-01&ToDate=2024-04-30&ViewMode=0&Projectno=1&Status=", "IssueReqSlipBrowse", "501")>
+    <InlineData("Material Return Browse", "ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30", "MatRetBrowse", "601")>
+    <InlineData("EwayBillBrowse", "FromDate=2024-04-01&ToDate=2024-04-30&IssGRN_Type=1&DateFilter=0&EWayBill_Id=0", "EWayBillBrowse", "331009871234")>
+    <InlineData("Requisition_Browse", "Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30&Status=&ExtraReq=false&Requisition=true", "SiteReqBrowseSumm", "701")>
+    <InlineData("Requisition_BrowseDetails", "Fromdate=2024-04-01&Todate=2024-04-30&IsSummariseprint=1&Projectno=1&ExtraReq=0&DateValues=0", "SiteReqDetailBrowseSumm", "711")>
+    <InlineData("Requisition_BrowseDetails", "Fromdate=2024-04-01&Todate=2024-04-30&IsSummariseprint=0&Projectno=1&ExtraReq=0&DateValues=0", "SiteReqDetailBrowse", "721")>
+    <InlineData("WC_Browse", "Projectno=1&ProjectName=Tower A&FromDate=2024-04-01&ToDate=2024-04-30&ContractorNo=0&UnBilled=false&LabourNo=0&WONO=0&ExecutedBy=0&Billed=false&Approved=false&UnApproved=false&WORevNo=0&WBSFilter_Treename=All&GUID=0", "WCBrowse", "801")>
+    <InlineData("Department_Labour_Browse", "ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&ApprovalStatusId=0&BillStatusId=0", "DeptLabourBrowse", "901")>
+    <InlineData("Stock_Browse", "ProjNo=1&MatCat=0&MatNo=0&StoreId=0", "StockBrowse", "1")>
+    <InlineData("MaterialTranReports", "Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "MaterialTrans", "1001")>
+    <InlineData("StockReports", "ReportId=1&GUID=0&Materialno=0&Storeno=1&Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "StockTransaction", "1")>
+    <InlineData("StockReports", "ReportId=2&GUID=0&Materialno=0&Storeno=1&Projectno=1&MatCatno=0&FromDate=2024-04-01&ToDate=2024-04-30", "StockRegister", "1")>
+    <InlineData("StockReports", "ReportId=3&GUID=0&Materialno=0&Storeno=1&Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "StockBackDated", "Tower A")>
+    <InlineData("StockReports", "ReportId=4&GUID=0&Materialno=0&Storeno=1&Projectno=1&ProjectName=Tower A&Days=30-60-90&FromDate=2024-04-01&ToDate=2024-04-30", "StockAgeing", "Tower A")>
+    <InlineData("Stock_Register_Contractor", "Projectno=1&Materialno=0&Contno=0&Storeno=0&FromDate=2024-04-01&ToDate=2024-04-30", "ContMatBrowse", "1")>
+    <InlineData("Stock_Summary", "Projectno=1&MatCatID=0&Storeno=0&FromDate=2024-04-01&ToDate=2024-04-30", "StockSummary", "1")>
+    <InlineData("Material_Reconcialation", "Projectno=1&Materialno=0&MatCatno=0&Storeno=0&FromDate=2024-04-01&ToDate=2024-04-30", "MatReconcilation", "1")>
+    <InlineData("Sales Order", "GUID=0&SO_Id=0&ProjectId=1&CusomerId=0&Status=0&FromDate=2024-04-01&ToDate=2024-04-30&MaterialId=0", "SOBrowse", "SO/24/001")>
+    <InlineData("Bill Browse", "ProjNo=1&Bill_Id=0&PartyId=0&Partytype=0&Status=0&FromDate=2024-04-01&ToDate=2024-04-30", "SalesBillBrowse", "INV/24/101")>
+    <InlineData("Quality_Check", "ProjNo=1&lib_no=0&Tree_id=&Status=&IsDatefilter=0&FromDate=2024-04-01&ToDate=2024-04-30", "QualityCheck", "1101")>
+    Public Sub ExportsTheProcedureRowsToPdf(reportFor As String, query As String, procedure As String, firstCell As String)
+        Dim response = Site.Response(Site.GetPage(3, reportFor, query), "ShowPDFViwer")
+        Dim text = Site.PdfText(Site.Download(response.GetProperty("PDFFileName").GetString()))
+        Dim layout = Directory.GetFiles(Path.Combine(Site.Folder, "105", "Reports"), "XML_SITE_ExpRpt_" & procedure & ".*").Single()
+        Dim document = Xml.Linq.XDocument.Load(layout).Root.Element("document")
+        Assert.Contains(document.Attribute("ReportTitle").Value, text)
+        Assert.Contains(document.Attribute("HeadingArray").Value.Split(","c)(0), text)
+        Assert.Matches("(?m)^\s*" & Regex.Escape(firstCell) & "\s", text)
+    End Sub
+
+    <Fact>
+    Public Sub ExcelFiltersByTheQueryAndWritesAFileAPage()
+        ' Projects 1 and 3 hold five GRNs: two pages of three rows and two.
+        Dim files = Site.Response(Site.GetPage(2, "GRN_Browse", "GUID=0&ProjNo=1,3&SuppWise=true"), "ExportExcel").GetProperty("ExportExcelFileList")
+        Assert.Equal(2, files.GetArrayLength())
+        Assert.EndsWith("_00001.xlsx", files(0).GetProperty("FileName").GetString())
+        Assert.EndsWith("_00002.xlsx", files(1).GetProperty("FileName").GetString())
+        Dim first = Site.SheetRows(Site.Download(files(0).GetProperty("FileName").GetString()))
+        Dim second = Site.SheetRows(Site.Download(files(1).GetProperty("FileName").GetString()))
+        Assert.Equal({"GRN_No", "GRN_Date", "Project_Id", "Project_Name", "SupplierId", "Supplier_Name", "Amount"}, first(0))
+        Assert.Equal({"101", "102", "105"}, first.Skip(1).Select(Function(r) r(0)))
+        Assert.Equal({"106", "107"}, second.Skip(1).Select(Function(r) r(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ExcelSaysNoRecordWhenTheFilterLeavesNoRows()
+        Dim response = Site.Response(Site.GetPage(2, "GRN_Browse", "GUID=0&ProjNo=99"), "ExportExcel")
+        Assert.False(response.GetProperty("IsSuccess").GetBoolean())
+        Assert.Equal("No Record", response.GetProperty("ClientMessage").GetString())
+    End Sub
+
+    <Fact>
+    Public Sub ExportClearsTempFilesOlderThanADay()
+        Dim folder = Path.Combine(Site.Folder, "Highrise_Report", "105", "ExcelTemp")
+        Directory.CreateDirectory(folder)
+        Dim old = Path.Combine(folder, "old.xlsx")
+        Dim recent = Path.Combine(folder, "recent.xlsx")
+        File.WriteAllText(old, "")
+        File.WriteAllText(recent, "")
+        File.SetLastWriteTime(old, DateTime.Now.AddDays(-2))
+        Site.GetPage(2, "GRN_Browse", "GUID=0&ProjNo=99")
+        Assert.False(File.Exists(old))
+        Assert.True(File.Exists(recent))
+        File.Delete(recent)
+    End Sub
+
+    <Fact>
+    Public Sub PdfSaysNoRecordsOrAMissingLayout()
+        Assert.Equal("No Records Found !! --- > XML_SITE_ExpRpt_GRNItemwise.xml", Site.Message(Site.GetPage(3, "GRN_Browse", "GUID=0&ProjNo=99")))
+        Site.WithoutFile("105/Reports/XML_SITE_ExpRpt_GRNItemwise.xml",
+            Sub() Assert.StartsWith("XML_SITE_ExpRpt_GRNItemwise.xml Not Found", Site.Message(Site.GetPage(3, "GRN_Browse", "GUID=0&ProjNo=1"))))
+    End Sub
+End Class
