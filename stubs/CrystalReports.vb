@@ -2,10 +2,7 @@
 ' CrystalDecisions.Web), a report renderer that is not rebuilt here. It holds what the page gives a
 ' report (its file, selection formula, formula fields, parameter values and table logons), and its
 ' viewer renders that as plain HTML. Only the members that the page calls are here.
-Imports System.Collections.Generic
-Imports System.IO
 Imports System.Text.RegularExpressions
-Imports System.Web
 Imports System.Web.UI
 
 Namespace CrystalDecisions.Shared

@@ -2,8 +2,6 @@
 ' the ReportingApplicationPool setting says, stands for the running application: recycling it
 ' unloads the application, which starts again on the next request. As IIS lets a recycled pool
 ' finish its requests, the unload waits a moment for the running request to be answered.
-Imports System.Configuration
-Imports System.Web
 
 Namespace Microsoft.Web.Administration
 

@@ -1,6 +1,5 @@
 Imports System.IO.Compression
 Imports System.Net
-Imports System.Xml.Linq
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
