@@ -303,13 +303,14 @@ Module Program
         Dim proc As Procedure = Nothing
         If Not Procedures.TryGetValue(shortName, proc) Then
             Dim message = "Could not find stored procedure '" & procName & "'."
+            Dim serverName = "HIGHRISE-SQL"
             w.Write(CByte(&HAA))
-            w.Write(CUShort(4 + 1 + 1 + 2 + 2 * message.Length + 1 + 2 * 12 + 1 + 4))
+            w.Write(CUShort(4 + 1 + 1 + 2 + 2 * message.Length + 1 + 2 * serverName.Length + 1 + 4))
             w.Write(2812)
             w.Write(CByte(62))
             w.Write(CByte(16))
             UsVarChar(w, message)
-            BVarChar(w, "HIGHRISE-SQL")
+            BVarChar(w, serverName)
             BVarChar(w, "")
             w.Write(1)
             Done(w, &HFE, &H2, &HE0, 0)
