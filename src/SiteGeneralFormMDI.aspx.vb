@@ -464,7 +464,7 @@ Partial Class SiteViewBrowseReport
                     cntrlist.Add("SPName", Catalog.HighriseReports & "..SP_SITE_ExpRpt_SitePOBrowse")   '---Stored procedure name to fetch data
                     cntrlist.Add("@Supplier_Id", iSupp_No)
                     cntrlist.Add("@Material_No", iMat_No)
-                    cntrlist.Add("@PO_No", 0)
+                    cntrlist.Add("@PO_No", iPONo)
                     cntrlist.Add("@MCat1_id", iMCat1)
                     cntrlist.Add("@Form_C", 0)
                     cntrlist.Add("@podetail_status", filter_status)
@@ -477,6 +477,7 @@ Partial Class SiteViewBrowseReport
 
                 Case "GTN_Browse"
                     sGUID = msg.GetParam("GUID", "")
+                    lngStoreNo = Val(sGUID)
                     iOpt_TestDate = Convert.ToInt32(msg.GetParam("DateType", ""))
                     iGRNStatus = Convert.ToInt32(msg.GetParam("GRN_Status", ""))
                     If Not IsNothing(msg.GetParam("ProjNo", "")) Then
@@ -519,7 +520,7 @@ Partial Class SiteViewBrowseReport
                         sChallanNo = msg.GetParam("challan_No", "")
                     End If
 
-                    If sChallanNo = 0 Then
+                    If Val(sChallanNo) = 0 Then
                         If Not IsNothing(msg.GetParam("ProjNo", "")) Then
                             sProjNo = msg.GetParam("ProjNo", "")
                         End If
@@ -660,7 +661,7 @@ Partial Class SiteViewBrowseReport
                     End If
                     If Not IsNothing(msg.GetParam("TreeId", "")) Then
                         If msg.GetParam("TreeId", "") <> String.Empty Then
-                            sTreeId = Convert.ToInt32(msg.GetParam("TreeId", ""))
+                            sTreeId = msg.GetParam("TreeId", "")
                         End If
                     End If
                     If Not IsNothing(msg.GetParam("IssueType", "")) Then
@@ -1112,7 +1113,7 @@ Partial Class SiteViewBrowseReport
                     Select Case ReportId
                         Case 1      'Stock and Transaction
                             cntrlist.Add("SPName", Catalog.HighriseReports & "..SP_SITE_ExpRpt_StockTransaction")
-                            cntrlist.Add("@Project_id", iProNo)
+                            cntrlist.Add("@Project_id", sProjNo)
                             cntrlist.Add("@FromDate", dGRNFromDate)
                             cntrlist.Add("@ToDate", dGRNToDate)
                             cntrlist.Add("@User_Name", UserName)

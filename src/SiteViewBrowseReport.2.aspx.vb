@@ -276,7 +276,7 @@ Partial Public Class SiteViewBrowseReport
                                         Strfilevalue = objUrlMessage.GetParam("MatTreeId", "")
                                     End If
                                     If Not Strfilevalue = "" Then
-                                        sb.Append(" And {Task.Tree_Id} like '" & Strfilevalue & "' + '*' ")
+                                        sb.Append(" And {Task.Tree_Id} like '" & Replace(Strfilevalue, "'", "''") & "' + '*' ")
                                     End If
                                 End If
 
@@ -289,7 +289,7 @@ Partial Public Class SiteViewBrowseReport
                                 If Not IsNothing(objUrlMessage.GetParam("challan_No", "")) Then
                                     ChallanNo = objUrlMessage.GetParam("challan_No", "")
                                 End If
-                                If ChallanNo = 0 Then
+                                If Val(ChallanNo) = 0 Then
 
                                     If Not IsNothing(objUrlMessage.GetParam("IsMaterialwisew", "")) Then
                                         If objUrlMessage.GetParam("IsMaterialwisew", "") = 1 Then
@@ -323,23 +323,23 @@ Partial Public Class SiteViewBrowseReport
 
 
                                     If Not IsNothing(objUrlMessage.GetParam("Cont_No", "")) AndAlso objUrlMessage.GetParam("Cont_No", "") <> "" AndAlso objUrlMessage.GetParam("Cont_No", "") > 0 Then
-                                        sb.Append("  and {Issue.Cont_No} =" + Request.QueryString("Cont_No") + "")
+                                        sb.Append("  and {Issue.Cont_No} =" & Val(objUrlMessage.GetParam("Cont_No", "")) & "")
                                     End If
                                     If Not IsNothing(objUrlMessage.GetParam("Issuing_Store", "")) AndAlso objUrlMessage.GetParam("Issuing_Store", "") <> "" AndAlso objUrlMessage.GetParam("Issuing_Store", "") > 0 Then
-                                        sb.Append("  and {Issue.Issuing_Store} =" + Request.QueryString("Issuing_Store") + "")
+                                        sb.Append("  and {Issue.Issuing_Store} =" & Val(objUrlMessage.GetParam("Issuing_Store", "")) & "")
                                     End If
                                     If Not IsNothing(objUrlMessage.GetParam("Mat_No", "")) AndAlso objUrlMessage.GetParam("Mat_No", "") <> "" AndAlso objUrlMessage.GetParam("Mat_No", "") > 0 Then
-                                        sb.Append("  and {Issue.Mat_No} =" + Request.QueryString("Mat_No") + "")
+                                        sb.Append("  and {Issue.Mat_No} =" & Val(objUrlMessage.GetParam("Mat_No", "")) & "")
                                     End If
                                     If Not IsNothing(objUrlMessage.GetParam("Issue_Type", "")) AndAlso objUrlMessage.GetParam("Issue_Type", "") <> "" AndAlso objUrlMessage.GetParam("Issue_Type", "") > 0 Then
-                                        sb.Append("  and {Issue.Issue_Type} =" + Request.QueryString("Issue_Type") + "")
+                                        sb.Append("  and {Issue.Issue_Type} =" & Val(objUrlMessage.GetParam("Issue_Type", "")) & "")
                                     End If
                                     If Not IsNothing(objUrlMessage.GetParam("TaskStoreSuppNo", "")) AndAlso objUrlMessage.GetParam("TaskStoreSuppNo", "") <> "" AndAlso objUrlMessage.GetParam("TaskStoreSuppNo", "") > 0 Then
-                                        sb.Append("  and {Issue.TaskStoreSuppNo} =" + Request.QueryString("TaskStoreSuppNo") + "")
+                                        sb.Append("  and {Issue.TaskStoreSuppNo} =" & Val(objUrlMessage.GetParam("TaskStoreSuppNo", "")) & "")
                                         sb.Append("  and {Issue.Issue_Type} =2")
                                     End If
                                     If Not IsNothing(objUrlMessage.GetParam("MCat1_Id", "")) AndAlso objUrlMessage.GetParam("MCat1_Id", "") <> "" AndAlso objUrlMessage.GetParam("MCat1_Id", "") > 0 Then
-                                        sb.Append("  and {Material_Lib.MCat1_Id} =" + Request.QueryString("MCat1_Id") + "")
+                                        sb.Append("  and {Material_Lib.MCat1_Id} =" & Val(objUrlMessage.GetParam("MCat1_Id", "")) & "")
                                     End If
 
                                     If Not IsNothing(objUrlMessage.GetParam("TaskName", "")) Then
@@ -357,7 +357,7 @@ Partial Public Class SiteViewBrowseReport
                                         WBSFilter_TreeId = objUrlMessage.GetParam("WBSFilter_TreeId", "")
                                     End If
                                     If WBSFilter_Treename <> "All" Then
-                                        sb.Append(" and {TASK.Tree_Id} like '" & Trim(WBSFilter_TreeId) & "*' and {Issue.Issue_Type} in [1,4,7]")
+                                        sb.Append(" and {TASK.Tree_Id} like '" & Replace(Trim(WBSFilter_TreeId), "'", "''") & "*' and {Issue.Issue_Type} in [1,4,7]")
                                     End If
 
                                     SiteBrowseReport.DataDefinition.FormulaFields("FromDate").Text = "'" & Format(Fdate, "dd/MM/yyyy") & "'"
@@ -660,7 +660,7 @@ Partial Public Class SiteViewBrowseReport
                             sb.Append(" and {Material_Lib.MCat1_Id}in [ " & MaterialCat & "]")
                         End If
                         If WBSFilter_Treename <> "All" Then
-                            sb.Append(" and {Rpt_GRNBrowse.guid} =" & Guid & " and {Rpt_GRNBrowse.USER_NAME} ='" & UserName & "' and {Rpt_GRNBrowse.HOST_NAME} ='" & HostName & "'")
+                            sb.Append(" and {Rpt_GRNBrowse.guid} =" & Guid & " and {Rpt_GRNBrowse.USER_NAME} ='" & Replace(UserName, "'", "''") & "' and {Rpt_GRNBrowse.HOST_NAME} ='" & Replace(HostName, "'", "''") & "'")
                         End If
                         SiteBrowseReport.DataDefinition.FormulaFields("FromDate").Text = "'" & Format(Fdate, "dd/MM/yyyy") & "'"
                         SiteBrowseReport.DataDefinition.FormulaFields("ToDate").Text = "'" & Format(Todate, "dd/MM/yyyy") & "'"
@@ -678,7 +678,7 @@ Partial Public Class SiteViewBrowseReport
                         End If
 
                         SiteBrowseReport.Load(SiteViewReportName)
-                        sb.Append("{GRN.challan_No}='" + ChallanNo + "' ")
+                        sb.Append("{GRN.challan_No}='" & Replace(ChallanNo, "'", "''") & "' ")
                         sb.Append(" And {GRN.ProjNo} in [" & ProjSelect & "]")
                         sb.Append(" and {GRN.Challan_Date}= date(" & ChallanDate.Year & "," & ChallanDate.Month & " ," & ChallanDate.Day & ")")
                         sb.Append(" and {Grn.grn_status}<>2")
@@ -702,7 +702,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append("{GTN.Project_Id}=" & projNoPara & "")
                     End If
                     If Not IsNothing(challanNoPara) AndAlso challanNoPara <> "" Then
-                        sb.Append(" and {GTN.Challan_No} = '" & challanNoPara & "'")
+                        sb.Append(" and {GTN.Challan_No} = '" & Replace(challanNoPara, "'", "''") & "'")
                     End If
                     If Not IsNothing(DateType) Then
                         sb.Append(" and {GTN.Challan_Date} = Date(" & Format(DateType, "yyyy,MM,dd") & ")")
@@ -771,7 +771,7 @@ Partial Public Class SiteViewBrowseReport
                     End Select
 
                     If Not IsNothing(objUrlMessage.GetParam("Challan_No", "")) AndAlso objUrlMessage.GetParam("Challan_No", "") <> 0 Then
-                        sb.Append(" AND Trim({GTN.Challan_No}) = '" & objUrlMessage.GetParam("Challan_No", "") & "'")
+                        sb.Append(" AND Trim({GTN.Challan_No}) = '" & Replace(objUrlMessage.GetParam("Challan_No", ""), "'", "''") & "'")
                     End If
 
                     SiteViewReportName = Services.ReportCall(105, "rptGTN.rpt", objUrlMessage.GetParam("GUID", "").ToString())
@@ -789,7 +789,7 @@ Partial Public Class SiteViewBrowseReport
                     If Not IsNothing(objUrlMessage.GetParam("challan_No", "")) Then
                         ChallanNo = objUrlMessage.GetParam("challan_No", "")
                     End If
-                    If ChallanNo = 0 Then
+                    If Val(ChallanNo) = 0 Then
 
                         If Not IsNothing(objUrlMessage.GetParam("IsMaterialwisew", "")) Then
                             If objUrlMessage.GetParam("IsMaterialwisew", "") = 1 Then
@@ -854,13 +854,13 @@ Partial Public Class SiteViewBrowseReport
                         If lblrepotName.Text = "IssueRegisteritemwise.Rpt" Then
 
                             If Not WBSFilter_Treename = "All" And Not WBSFilter_Treename = Nothing Then
-                                sb.Append(" and {TASK.Tree_Id} like '" & Trim(WBSFilter_TreeId) & "*' and {Issue.Issue_Type} in [1,4,7]")
+                                sb.Append(" and {TASK.Tree_Id} like '" & Replace(Trim(WBSFilter_TreeId), "'", "''") & "*' and {Issue.Issue_Type} in [1,4,7]")
                             End If
                         End If
                         If lblrepotName.Text = "IssueRegister.Rpt" Then
 
                             If Not WBSFilter_Treename = "All" And Not WBSFilter_Treename = Nothing Then
-                                sb.Append(" and {TASK.Tree_Id} like '" & Trim(WBSFilter_TreeId) & "*'")
+                                sb.Append(" and {TASK.Tree_Id} like '" & Replace(Trim(WBSFilter_TreeId), "'", "''") & "*'")
                             End If
                         End If
 
@@ -1038,7 +1038,7 @@ Partial Public Class SiteViewBrowseReport
                     If Not objUrlMessage.GetParam("user_name", "") = "" Then
 
                         UserName = objUrlMessage.GetParam("user_name", "")
-                        sb.Append("and {Rpt_Procurenment.user_name}='" & UserName.Trim() & "' ")
+                        sb.Append("and {Rpt_Procurenment.user_name}='" & Replace(UserName.Trim(), "'", "''") & "' ")
                     End If
                     SiteViewReportName = Services.ReportCall(105, "Procurement_Report.RPT", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "Procurement_Report.rpt"
@@ -1156,7 +1156,7 @@ Partial Public Class SiteViewBrowseReport
                         WBSFilter_Treename = "All"
                     End If
                     If Not WBSFilter_Treename = "All" Then
-                        sb.Append(" and {TASK.Tree_Id} like '" & Trim(WBSFilter_TreeId) & "*'")
+                        sb.Append(" and {TASK.Tree_Id} like '" & Replace(Trim(WBSFilter_TreeId), "'", "''") & "*'")
                     End If
                     sb.Append(" and {Project.GUID} = " & Guid & "")
                     SiteBrowseReport.SetParameterValue("FromDate", Fdate)
@@ -1173,7 +1173,7 @@ Partial Public Class SiteViewBrowseReport
                     End If
                     If Not (objUrlMessage.GetParam("Tree_id", "") = "") Then
                         Tree_id = objUrlMessage.GetParam("Tree_id", "")
-                        sb.Append(" and {task.tree_id} startswith '" & Tree_id & "'")
+                        sb.Append(" and {task.tree_id} startswith '" & Replace(Tree_id, "'", "''") & "'")
                     End If
 
                     If Not (objUrlMessage.GetParam("ProjNo", 0) = 0) AndAlso (objUrlMessage.GetParam("ProjNo", 0) > 0) Then
@@ -1225,7 +1225,7 @@ Partial Public Class SiteViewBrowseReport
                         WBSFilter_TreeId = objUrlMessage.GetParam("WBSFilter_TreeId", "")
                     End If
                     If Not WBSFilter_Treename = "All" Then
-                        sb.Append(" and {TASK.Tree_Id} like '" & Trim(WBSFilter_TreeId) & "*'")
+                        sb.Append(" and {TASK.Tree_Id} like '" & Replace(Trim(WBSFilter_TreeId), "'", "''") & "*'")
                     End If
 
                     sb.Append(" and { DeptLabour_Detail.Status} <> 1")
@@ -1310,7 +1310,7 @@ Partial Public Class SiteViewBrowseReport
                             SiteBrowseReport.DataDefinition.FormulaFields("FromDate").Text = "'" & Format(Fdate, "dd/MM/yyyy") & "'"
                             SiteBrowseReport.DataDefinition.FormulaFields("ToDate").Text = "'" & Format(Todate, "dd/MM/yyyy") & "'"
                             SiteBrowseReport.DataDefinition.FormulaFields("ProjNm").Text = "'" & ProjectName & "'"
-                            sb.Append("{StockRegister_Report.UserName}= '" & LoginName & "' and {StockRegister_Report.HostName}='" & HostName & "' and {StockRegister_Report.HostName}='" & HostName & "'")
+                            sb.Append("{StockRegister_Report.UserName}= '" & Replace(LoginName, "'", "''") & "' and {StockRegister_Report.HostName}='" & Replace(HostName, "'", "''") & "' and {StockRegister_Report.HostName}='" & Replace(HostName, "'", "''") & "'")
                             SiteBrowseReport.RecordSelectionFormula = sb.ToString()
 
 
@@ -1326,13 +1326,13 @@ Partial Public Class SiteViewBrowseReport
                             SiteBrowseReport.Load(SiteViewReportName)
                             sb.Append("{Project.Projno} in [" + ProjSelect + "]")
                             sb.Append(" and {Stock.GoodQty} <> 0")
-                            If whr <> 0 Then
+                            If Val(whr) <> 0 Then
                                 sb.Append(" and {Stock.StoreNo} in[ " & whr & "]")
                             End If
                             If Materialno <> 0 Then
                                 sb.Append(" and {Stock.MatNo} = " & Materialno & "")
                             End If
-                            If MaterialCat <> 0 Then
+                            If Val(MaterialCat) <> 0 Then
                                 sb.Append(" and {Material_lib.MCat1_Id} in[" + MaterialCat + "]")
                             End If
                             SiteBrowseReport.DataDefinition.FormulaFields("Projnm").Text = "'" & ProjectName & "'"
@@ -1391,8 +1391,8 @@ Partial Public Class SiteViewBrowseReport
                     LoginName = objUrlMessage.GetParam("UserName", "")
                     HostName = objUrlMessage.GetParam("HostName", "")
 
-                    sb.Append(" {Rpt_StockRegisterContractor.Username}='" & LoginName & "'")
-                    sb.Append(" And {Rpt_StockRegisterContractor.Hostname}='" & HostName & "'")
+                    sb.Append(" {Rpt_StockRegisterContractor.Username}='" & Replace(LoginName, "'", "''") & "'")
+                    sb.Append(" And {Rpt_StockRegisterContractor.Hostname}='" & Replace(HostName, "'", "''") & "'")
                     If StoreNo <> 0 Then
                         sb.Append(" And {Rpt_StockRegisterContractor.store_id}=" & StoreNo & "")
                     End If
@@ -1441,8 +1441,8 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append(" and {StockSummary_ReportNew.Store_id} in[ " & whr & "]")
                     End If
 
-                    sb.Append(" and {StockSummary_ReportNew.Loginname} = '" & LoginName & "'")
-                    sb.Append(" and {StockSummary_ReportNew.Hostname} = '" & HostName & "'")
+                    sb.Append(" and {StockSummary_ReportNew.Loginname} = '" & Replace(LoginName, "'", "''") & "'")
+                    sb.Append(" and {StockSummary_ReportNew.Hostname} = '" & Replace(HostName, "'", "''") & "'")
 
                     SiteBrowseReport.DataDefinition.FormulaFields("FromDate").Text = "'" & Format(Fdate, "dd/MM/yyyy") & "'"
                     SiteBrowseReport.DataDefinition.FormulaFields("ToDate").Text = "'" & Format(Todate, "dd/MM/yyyy") & "'"
@@ -1491,7 +1491,7 @@ Partial Public Class SiteViewBrowseReport
                     SiteBrowseReport.DataDefinition.FormulaFields("FromDate").Text = "'" & Format(Fdate, "dd/MM/yyyy") & "'"
                     SiteBrowseReport.DataDefinition.FormulaFields("ToDate").Text = "'" & Format(Todate, "dd/MM/yyyy") & "'"
                     SiteBrowseReport.DataDefinition.FormulaFields("ProjNm").Text = "'" & ProjectName & "'"
-                    sb.Append("{StockRegister_Report.UserName}= '" & LoginName & "' and {StockRegister_Report.HostName}='" & HostName & "' ")
+                    sb.Append("{StockRegister_Report.UserName}= '" & Replace(LoginName, "'", "''") & "' and {StockRegister_Report.HostName}='" & Replace(HostName, "'", "''") & "' ")
                     If MatCatno <> 0 Then
                         sb.Append(" and {Material_Categories.MCat_Id} =" & MatCatno & "")
                     End If
@@ -1516,6 +1516,7 @@ Partial Public Class SiteViewBrowseReport
 
                     sb.Append("{Issue.Bill_Id} = " & Bill_Id & "")
                     sb.Append(" and {Statewise_RegNos.Ref_Type} = 3")
+                    SiteBrowseReport.RecordSelectionFormula = sb.ToString()
 
                 Case "DelivaryChallan Browse"
 
@@ -1534,6 +1535,7 @@ Partial Public Class SiteViewBrowseReport
 
                     sb.Append("{Issue.Challan_no}=" + ChallanNo + " ")
                     sb.Append(" and {Issue.ProjNo}=" & ProjNo)
+                    SiteBrowseReport.RecordSelectionFormula = sb.ToString()
                 Case "Sales Order"	'' for sales order 
                     Dim SO_Id As Integer
                     lblrepotName.Text = "SaleOrder.rpt"
@@ -1848,7 +1850,7 @@ Partial Public Class SiteViewBrowseReport
                         If Not IsNothing(objUrlMessage.GetParam("TreeId", "")) AndAlso objUrlMessage.GetParam("TreeId", "") <> String.Empty Then
                             WBSFilter_TreeId = objUrlMessage.GetParam("TreeId", "")
                             If Mode = 1 Then
-                                sb.Append("and {TASK.Tree_Id} like '" & WBSFilter_TreeId & "*'")
+                                sb.Append("and {TASK.Tree_Id} like '" & Replace(WBSFilter_TreeId, "'", "''") & "*'")
                             End If
 
                         End If
@@ -1910,7 +1912,7 @@ Partial Public Class SiteViewBrowseReport
                     End If
 
                     sb.Append("and {Issue.Issue_Date} in date(" & Year(FDateIn) & "," & Month(FDateIn) & "," & Day(FDateIn) & ") to date(" & Year(TDateIn) & "," & Month(TDateIn) & "," & Day(TDateIn) & ")")
-                    If ChallanNo = 0 Then
+                    If Val(ChallanNo) = 0 Then
                         If Not IsNothing(objUrlMessage.GetParam("Cont_No", "")) AndAlso objUrlMessage.GetParam("Cont_No", "") <> String.Empty Then
                             ContNo = Convert.ToInt32(objUrlMessage.GetParam("Cont_No", ""))
                             If ContNo <> 0 Then
@@ -1949,9 +1951,9 @@ Partial Public Class SiteViewBrowseReport
 
 
                         If Not IsNothing(objUrlMessage.GetParam("TreeId", "")) AndAlso objUrlMessage.GetParam("TreeId", "") <> String.Empty Then
-                            WBSFilter_TreeId = Convert.ToInt32(objUrlMessage.GetParam("TreeId", ""))
+                            WBSFilter_TreeId = objUrlMessage.GetParam("TreeId", "")
 
-                            sb.Append("and {TASK.Tree_Id} like [" & WBSFilter_TreeId & "]")
+                            sb.Append("and {TASK.Tree_Id} like '" & Replace(WBSFilter_TreeId, "'", "''") & "*'")
                         End If
 
 

@@ -208,20 +208,21 @@ Partial Public Class SiteViewBrowseReport
 
     'Recycles Application Pool.
     Public Shared Sub RecycleAppPool()
-        Dim serverMgr As New Microsoft.Web.Administration.ServerManager
-        Dim pools As Microsoft.Web.Administration.ApplicationPoolCollection = serverMgr.ApplicationPools
-        ' The pool name comes from the ReportingApplicationPool app setting.
-        Dim pool As Microsoft.Web.Administration.ApplicationPool = pools(ConfigurationManager.AppSettings("ReportingApplicationPool"))
+        Using serverMgr As New Microsoft.Web.Administration.ServerManager
+            Dim pools As Microsoft.Web.Administration.ApplicationPoolCollection = serverMgr.ApplicationPools
+            ' The pool name comes from the ReportingApplicationPool app setting.
+            Dim pool As Microsoft.Web.Administration.ApplicationPool = pools(ConfigurationManager.AppSettings("ReportingApplicationPool"))
 
-        ' Nothing happens when no pool matches that name.
-        If Not pool Is Nothing Then
-            ' A stopped pool is started instead of recycled.
-            If pool.State = Microsoft.Web.Administration.ObjectState.Stopped Then
-                pool.Start()
-            Else
-                pool.Recycle()
+            ' Nothing happens when no pool matches that name.
+            If Not pool Is Nothing Then
+                ' A stopped pool is started instead of recycled.
+                If pool.State = Microsoft.Web.Administration.ObjectState.Stopped Then
+                    pool.Start()
+                Else
+                    pool.Recycle()
+                End If
             End If
-        End If
+        End Using
 
     End Sub
 

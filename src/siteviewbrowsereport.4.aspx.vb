@@ -403,7 +403,7 @@ Partial Public Class SiteViewBrowseReport
                 Params.Add("SPName", Catalog.HighriseReports & "..SP_SITE_ExpRpt_SitePOBrowse")
                 Params.Add("@Supplier_Id", SuppOrStoreNo)
                 Params.Add("@Material_No", matno)
-                Params.Add("@PO_No", 0)
+                Params.Add("@PO_No", Tmp_PONO)
                 Params.Add("@MCat1_id", maincatno)
                 Params.Add("@Form_C", 0)
                 Params.Add("@podetail_status", GRN_Status)
@@ -419,6 +419,7 @@ Partial Public Class SiteViewBrowseReport
                 Dim GTN_ID, TestDate As String
                 Dim StoreNo, MatCat, OptTestDate, GRNStatus, Tmp_PONO As Integer
                 GTN_ID = LobjURLMessage.GetParam("GUID", "")
+                GUID = Val(GTN_ID)
                 OptTestDate = Convert.ToInt32(LobjURLMessage.GetParam("DateType", ""))
                 GRNStatus = Convert.ToInt32(LobjURLMessage.GetParam("GRN_Status", ""))
 
@@ -463,7 +464,7 @@ Partial Public Class SiteViewBrowseReport
                     Challan_No = LobjURLMessage.GetParam("challan_No", "")
 
                 End If
-                If Challan_No = 0 Then
+                If Val(Challan_No) = 0 Then
                     If IsNothing(LobjURLMessage.GetParam("ProjNo", "")) = False Then
                         ProjNo = LobjURLMessage.GetParam("ProjNo", "")
                     End If
@@ -544,7 +545,7 @@ Partial Public Class SiteViewBrowseReport
                         Params.Add("@Fromdate", GRN_Date)
                         Params.Add("@Todate", EntryToDate)
                         Params.Add("@Project_Id", ProjNo)
-                        Params.Add("@issuing_store", vStoreno)
+                        Params.Add("@issuing_store", ReceivingStoreNo)
                         Params.Add("@mat_No", matno)
                         Params.Add("@Cont_No", contno)
                         Params.Add("@Issue_Type", opt)
@@ -603,7 +604,7 @@ Partial Public Class SiteViewBrowseReport
                 End If
                 If IsNothing(LobjURLMessage.GetParam("TreeId", "")) = False Then
                     If (LobjURLMessage.GetParam("TreeId", "") <> String.Empty) Then
-                        Tree_id = Convert.ToInt32(LobjURLMessage.GetParam("TreeId", ""))
+                        Tree_id = LobjURLMessage.GetParam("TreeId", "")
                     End If
                 End If
                 If IsNothing(LobjURLMessage.GetParam("IssueType", "")) = False Then
@@ -1113,7 +1114,7 @@ Partial Public Class SiteViewBrowseReport
                 Select Case ReportId
                     Case 1 'Stock Transaction Reports
                         Params.Add("SPName", Catalog.HighriseReports & "..SP_SITE_ExpRpt_StockTransaction")
-                        Params.Add("@Project_id", ProjNoIn)
+                        Params.Add("@Project_id", ProjNo)
                         Params.Add("@FromDate", GRN_Date)
                         Params.Add("@ToDate", EntryToDate)
                         Params.Add("@User_Name", LstrUser_Name)
@@ -1276,7 +1277,7 @@ Partial Public Class SiteViewBrowseReport
                 If (LobjURLMessage.GetParam("ProjNo", 0) <> 0 AndAlso Convert.ToInt32(LobjURLMessage.GetParam("ProjNo", 0)) > 0) Then
                     ProjNoIn = Convert.ToInt32(LobjURLMessage.GetParam("ProjNo", 0))
                 End If
-                LibNo = Convert.ToInt32(LobjURLMessage.GetParam("ProjNo", 0))
+                LibNo = Convert.ToInt32(LobjURLMessage.GetParam("lib_no", 0))
                 GRN_Status = LobjURLMessage.GetParam("Status", "")
                 IsDatefilter = LobjURLMessage.GetParam("IsDatefilter", "")
                 If IsNothing(LobjURLMessage.GetParam("FromDate", "")) = False Then

@@ -42,7 +42,13 @@ Namespace Microsoft.Web.Administration
     End Class
 
     Public Class ServerManager
+        Implements IDisposable
+
         Public ReadOnly Property ApplicationPools As New ApplicationPoolCollection
+
+        ' The stand-in holds no handles to let go of.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
 End Namespace

@@ -12,7 +12,7 @@ Public Class ExportTests
         New Object() {"GRN_PO", "SupplierId=0&MaterialNo=0&PoNo=0&MatCat=0&Tree_Id=&FromDate=2024-04-01&ToDate=2024-04-30&ProjNo=1&PoTypeId=0&Posr_no=0&Status=", "SitePOBrowse", "PO/24/001"},
         New Object() {"GTN_Browse", "GUID=0&MaterialCat_Id=0&Material_Id=0&PO_No=0&DateType=0&GRN_Status=0&ProjNo=1&From_Date=2024-04-01&To_Date=2024-04-30", "GTNBrowse", "301"},
         New Object() {"Issue_Browse", "challan_No=0&IsMaterialwisew=1&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueRegItemiwse", "401"},
-        New Object() {"Issue_Browse", "challan_No=0&IsMaterialwisew=0&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueReg", "411"},
+        New Object() {"Issue_Browse", "IsMaterialwisew=0&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueReg", "411"},
         New Object() {"Issue Requst Slip Browse ", "FromDate=2024-04-01&ToDate=2024-04-30&ViewMode=0&Projectno=1&Status=", "IssueReqSlipBrowse", "501"},
         New Object() {"Material Return Browse", "ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30", "MatRetBrowse", "601"},
         New Object() {"EwayBillBrowse", "FromDate=2024-04-01&ToDate=2024-04-30&IssGRN_Type=1&DateFilter=0&EWayBill_Id=0", "EWayBillBrowse", "331009871234"},
@@ -23,7 +23,7 @@ Public Class ExportTests
         New Object() {"Department_Labour_Browse", "ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&ApprovalStatusId=0&BillStatusId=0", "DeptLabourBrowse", "901"},
         New Object() {"Stock_Browse", "ProjNo=1&MatCat=0&MatNo=0&StoreId=0", "StockBrowse", "1"},
         New Object() {"MaterialTranReports", "Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "MaterialTrans", "1001"},
-        New Object() {"StockReports", "ReportId=1&GUID=0&Materialno=0&Storeno=1&Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "StockTransaction", "1"},
+        New Object() {"StockReports", "ReportId=1&GUID=0&Materialno=0&Storeno=1&Projectno=2&FromDate=2024-04-01&ToDate=2024-04-30", "StockTransaction", "2"},
         New Object() {"StockReports", "ReportId=2&GUID=0&Materialno=0&Storeno=1&Projectno=1&MatCatno=0&FromDate=2024-04-01&ToDate=2024-04-30", "StockRegister", "1"},
         New Object() {"StockReports", "ReportId=3&GUID=0&Materialno=0&Storeno=1&Projectno=1&FromDate=2024-04-01&ToDate=2024-04-30", "StockBackDated", "Tower A"},
         New Object() {"StockReports", "ReportId=4&GUID=0&Materialno=0&Storeno=1&Projectno=1&ProjectName=Tower A&Days=30-60-90&FromDate=2024-04-01&ToDate=2024-04-30", "StockAgeing", "Tower A"},
@@ -41,7 +41,7 @@ Public Class ExportTests
         Dim files = Site.Response(Site.GetPage(2, reportFor, query), "ExportExcel").GetProperty("ExportExcelFileList")
         Dim rows = Site.SheetRows(Site.Download(files(0).GetProperty("FileName").GetString()))
         Assert.Equal(firstCell, rows(1)(0))
-        Assert.Contains(procedure, File.ReadAllText(Path.Combine(Site.Folder, "..", "run", "sqlserver.log")).Split(vbLf).Last(Function(l) l.StartsWith("RPC")))
+        Assert.Contains(procedure, Site.LastCall())
     End Sub
 
     <Theory>
@@ -54,6 +54,19 @@ Public Class ExportTests
         Assert.Contains(document.Attribute("ReportTitle").Value, text)
         Assert.Contains(document.Attribute("HeadingArray").Value.Split(","c)(0), text)
         Assert.Matches("(?m)^\s*" & Regex.Escape(firstCell) & "\s", text)
+    End Sub
+
+    <Theory>
+    <InlineData(2, "GRN_PO", "SupplierId=0&MaterialNo=0&PoNo=7&MatCat=0&Tree_Id=&FromDate=2024-04-01&ToDate=2024-04-30&ProjNo=1&PoTypeId=0&Posr_no=0&Status=", "@PO_No=7,")>
+    <InlineData(3, "GRN_PO", "SupplierId=0&MaterialNo=0&PoNo=7&MatCat=0&Tree_Id=&FromDate=2024-04-01&ToDate=2024-04-30&ProjNo=1&PoTypeId=0&Posr_no=0&Status=", "@PO_No=7,")>
+    <InlineData(2, "GTN_Browse", "GUID=42&MaterialCat_Id=0&Material_Id=0&PO_No=0&DateType=0&GRN_Status=0&ProjNo=1&From_Date=2024-04-01&To_Date=2024-04-30", "@GUID=42")>
+    <InlineData(3, "GTN_Browse", "GUID=42&MaterialCat_Id=0&Material_Id=0&PO_No=0&DateType=0&GRN_Status=0&ProjNo=1&From_Date=2024-04-01&To_Date=2024-04-30", "@GUID=42")>
+    <InlineData(3, "Issue_Browse", "challan_No=0&IsMaterialwisew=0&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&Issuing_Store=6&WBSFilter_Treename=All", "@issuing_store=6,")>
+    <InlineData(3, "StockReports", "ReportId=1&GUID=0&Materialno=0&Storeno=1&Projectno=2&FromDate=2024-04-01&ToDate=2024-04-30", "@Project_id=2,")>
+    <InlineData(3, "Quality_Check", "ProjNo=1&lib_no=5&Tree_id=&Status=&IsDatefilter=0&FromDate=2024-04-01&ToDate=2024-04-30", "@Lib_No=5,")>
+    Public Sub HandsTheQueryFiltersToTheProcedure(result As Integer, reportFor As String, query As String, parameter As String)
+        Site.GetPage(result, reportFor, query)
+        Assert.Contains(parameter, Site.LastCall())
     End Sub
 
     <Fact>

@@ -87,6 +87,11 @@ Public Class Site
         End Using
     End Function
 
+    ''' <summary>The SQL Server stand-in's log line of the last procedure call, with its parameters.</summary>
+    Public Shared Function LastCall() As String
+        Return File.ReadAllText(Path.Combine(Folder, "..", "run", "sqlserver.log")).Split(vbLf).Last(Function(l) l.StartsWith("RPC"))
+    End Function
+
     ''' <summary>Moves a report file away while action runs.</summary>
     Public Shared Sub WithoutFile(relativePath As String, action As Action)
         Dim file = Path.Combine(Folder, relativePath)

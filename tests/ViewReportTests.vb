@@ -20,6 +20,7 @@ Public Class ViewReportTests
     <InlineData("GTN_Report", "Challan_Date=2024-04-05&Challan_No=GT1&ProjNo=1", "rptGTN.rpt")>
     <InlineData("GTN_Browse", "GUID=0&MaterialCat_Id=0&Material_Id=0&PO_No=0&Challan_No=0&DateType=0&GRN_Status=0&ProjNo=1&From_Date=2024-04-01&To_Date=2024-04-30", "rptGTN.rpt")>
     <InlineData("Issue_Browse", "challan_No=0&IsMaterialwisew=1&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&InTransit=0&WBSFilter_Treename=All", "IssueRegisteritemwise.Rpt")>
+    <InlineData("Issue_Browse", "IsMaterialwisew=1&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&InTransit=0&WBSFilter_Treename=All", "IssueRegisteritemwise.Rpt")>
     <InlineData("Issue_Estimated", "challan_No=0&IsMaterialwisew=0&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&InTransit=0&WBSFilter_Treename=All", "IssueRegister.Rpt")>
     <InlineData("Issue_Browse", "challan_No=12&ProjNo=1&Issue_Date=2024-04-05&ToDate=2024-04-30", "IssueSlip.rpt")>
     <InlineData("IssueToContractor", "challan_No=0&IsMaterialwisew=0&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&Issue_Type=1&WBSFilter_Treename=All", "IssueRegister.Rpt")>
@@ -75,6 +76,18 @@ Public Class ViewReportTests
 
         page = Site.GetPage(1, "Sales Order", "SO_Id=3&mode=2")
         Assert.Equal("<tr><th>@displayMode</th><td>2</td></tr>", Site.Viewer(page, "parameters"))
+    End Sub
+
+    <Theory>
+    <InlineData("Bill Browse", "ProjNo=1&Bill_Id=9", "{Issue.Bill_Id} = 9 and {Statewise_RegNos.Ref_Type} = 3")>
+    <InlineData("DelivaryChallan Browse", "challan_No=4&ProjNo=1", "{Issue.Challan_no}=4  and {Issue.ProjNo}=1")>
+    <InlineData("GRN_Browse", "GUID=5&ProjNo=1&FromDate=2024-04-01&ToDate=2024-04-30&WBSFilter_Treename=Block A&UserName=D'Souza&HostName=PC1", "{GRN.GRN_Date} in date(2024,4 ,1) to date(2024,4 ,30) and {GRN.ProjNo} in [ 1] and {Rpt_GRNBrowse.guid} =5 and {Rpt_GRNBrowse.USER_NAME} ='D''Souza' and {Rpt_GRNBrowse.HOST_NAME} ='PC1'")>
+    <InlineData("IssueConsumptionBrowse", "FromDate=2024-04-01&ToDate=2024-04-30&ChallanNo=0&Projectno=1&chkIntrans=0&isPrintMatWise=0&TreeId=01.02", " {Issue.ProjNo} =1and {Issue.Issue_Date} in date(2024,4,1) to date(2024,4,30)and {TASK.Tree_Id} like '01.02*'")>
+    <InlineData("StockReports", "ReportId=2&GUID=0&Materialno=0&Storeno=1, 2&Projectno=1&MatCatno=0&FromDate=2024-04-01&ToDate=2024-04-30", "{Project.Projno} in [1] and {Stock.GoodQty} <> 0 and {Stock.StoreNo} in[ 1, 2]")>
+    Public Sub FiltersTheReportByTheQuery(reportFor As String, query As String, selectionFormula As String)
+        Dim page = Site.GetPage(1, reportFor, query)
+        Assert.Equal("", Site.Message(page))
+        Assert.Equal(selectionFormula, Site.Viewer(page, "selection-formula"))
     End Sub
 
     <Fact>
