@@ -22,7 +22,7 @@ Partial Public Class SiteViewBrowseReport
         Dim Response As New ExportExcelResponse
         Dim PageIndex As Integer = 1
         Dim LogoFilePathR As String = ""
-        Dim Tabledt As New DataSet
+        Dim Tabledt As DataSet
         Dim status As Boolean = False
         Dim listEx As New List(Of ExportExcelFileList)
         Dim ReportExportBL As New ReportExportBL()
@@ -54,7 +54,7 @@ Partial Public Class SiteViewBrowseReport
 
             ' A single page reuses the data set already fetched. PageIndex is still 1 here.
             If PageCount = 1 Then
-                List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "" + "_" + "" + PageIndex.ToString("D5"), LogoFilePathR, 105)
+                List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "_" + PageIndex.ToString("D5"), LogoFilePathR, 105)
                 ' Element 0 is the success flag and element 1 is the created file name.
                 If List(0) = True Then
                     status = True
@@ -73,7 +73,6 @@ Partial Public Class SiteViewBrowseReport
                     ' The stored procedure's page number is 1-based and the loop is 0-based. This
                     ' also changes the caller's dictionary.
                     paramsDictionary("@PageIndex") = PageIndex + 1
-                    Tabledt = New DataSet()
                     Tabledt = ReportExportBL.ExportExcelReport(paramsDictionary)
 
                     If Tabledt.Tables(0).Rows(0)("LogoFilePath").ToString().Trim() = "" Then
@@ -87,7 +86,7 @@ Partial Public Class SiteViewBrowseReport
                     End If
 
 
-                    List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "" + "_" + "" + (PageIndex + 1).ToString("D5"), LogoFilePathR, 105)
+                    List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "_" + (PageIndex + 1).ToString("D5"), LogoFilePathR, 105)
 
                     ' A page with no rows adds no file and leaves the status from the previous
                     ' page.

@@ -45,7 +45,7 @@ Partial Public Class SiteViewBrowseReport
         Public Property FileName As String
     End Class
     ''On 9/13/2017 for Pdf generation to find the exact pdf - end
-    Private Shared Function GeneratePDF(ByVal paramsDictionary As ListDictionary, ByVal XMLFilePath As String, ByVal PageIndex As Integer, ByVal xmlrootdirectoryname As [String], ByVal ClientLogoPath As [String]) As ExportExcelResponse
+    Private Shared Function GeneratePDF(ByVal paramsDictionary As ListDictionary, ByVal XMLFilePath As String, ByVal PageIndex As Integer, ByVal xmlrootdirectoryname As String, ByVal ClientLogoPath As String) As ExportExcelResponse
         Dim strPDFFilePath As String = ""
         Dim tempfilepath As String = ""
 
@@ -58,7 +58,7 @@ Partial Public Class SiteViewBrowseReport
         End If
 
         ''Get The Reports for Load
-        Dim ds As New DataSet()
+        Dim ds As DataSet
 
 
         Dim xmlprop As XMLReportProperties = XMLReportHeading(XMLFilePath)
@@ -79,9 +79,7 @@ Partial Public Class SiteViewBrowseReport
 
                 ' Ticks and the page index keep each export unique, so repeated requests for the
                 ' same page by the same browser never overwrite one another.
-                Dim _tempPdfName = xmlprop.ReportTitle & "_" & HttpContext.Current.Session("BrowserFingerPrintKey") & "_" & DateTime.Now.Ticks.ToString() & "_" & PageIndex & ".pdf"
-
-                strPDFFilePath = _tempPdfName
+                strPDFFilePath = xmlprop.ReportTitle & "_" & HttpContext.Current.Session("BrowserFingerPrintKey") & "_" & DateTime.Now.Ticks.ToString() & "_" & PageIndex & ".pdf"
                 ' The file is written under the application's physical root, while the response
                 ' carries the same path relative to the site.
                 tempfilepath = HostingEnvironment.ApplicationPhysicalPath & "Highrise_Report\" & 105 & "\PdfTemp\" & strPDFFilePath

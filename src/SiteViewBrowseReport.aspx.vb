@@ -59,14 +59,14 @@ Partial Public Class SiteViewBrowseReport
                     CRReport.Visible = False
                     lblMessage.Text = ""
                     lblMessage.Visible = True
-                    Dim objResponse As New ExportExcelResponse
+                    Dim objResponse As ExportExcelResponse
                     ' A missing "Dev" setting throws here and ends in the catch block.
                     hdfDev.Value = System.Configuration.ConfigurationManager.AppSettings("Dev").ToString()
                     objResponse = DisplayPDF(1, strModuleCode)
                     If objResponse.IsSuccess Then
                         ' The whole export response is serialized to JSON and passed to the
                         ' client-side viewer script on page start.
-                        System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.[GetType](), "ajax", "ShowPDFViwer(" & Newtonsoft.Json.JsonConvert.SerializeObject(objResponse) & ");", True)
+                        System.Web.UI.ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ajax", "ShowPDFViwer(" & Newtonsoft.Json.JsonConvert.SerializeObject(objResponse) & ");", True)
                     Else
                         ' A failed export surfaces its ClientMessage through the catch block
                         ' below.
@@ -79,8 +79,7 @@ Partial Public Class SiteViewBrowseReport
             Else
                 DisplayReport()
             End If
-        Catch generatedExceptionName As Exception
-            Dim ex As Exception = generatedExceptionName
+        Catch ex As Exception
             Dim objws As New Logger()
             objws.WriteToFile("Report Exception : " & ex.ToString())
 
@@ -90,7 +89,7 @@ Partial Public Class SiteViewBrowseReport
                 lblMessage.Text = "Please wait..."
                 lblMessage.Visible = True
                 Dim objAppPool As New AppPool
-                Dim msg As String = objAppPool.Recycle
+                objAppPool.Recycle()
             ElseIf ex.Message.ToString.Trim.Contains("Invalid index. (Exception from HRESULT:") Then
                 lblMessage.Text = "Incorrect/Unsupported Report Format Found."
                 lblMessage.Visible = True
