@@ -43,10 +43,10 @@ Partial Public Class SiteViewBrowseReport
             ' Use the default logo when no path is stored or the stored file is missing on the
             ' server.
             If Tabledt.Tables(0).Rows(0)("LogoFilePath").ToString().Trim() = "" Then
-                LogoFilePathR = Services.ReportCall(CStr(105), "login-logo.PNG", GUID)
+                LogoFilePathR = Services.ReportCall(CStr(EnumSetting.ReportType.SiteView), "login-logo.PNG", GUID)
             Else
                 If Not IO.File.Exists(Tabledt.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()) Then
-                    LogoFilePathR = Services.ReportCall(CStr(105), "login-logo.PNG", GUID)
+                    LogoFilePathR = Services.ReportCall(CStr(EnumSetting.ReportType.SiteView), "login-logo.PNG", GUID)
                 Else
                     LogoFilePathR = Tabledt.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()
                 End If
@@ -54,11 +54,11 @@ Partial Public Class SiteViewBrowseReport
 
             ' A single page reuses the data set already fetched. PageIndex is still 1 here.
             If PageCount = 1 Then
-                List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "_" + PageIndex.ToString("D5"), LogoFilePathR, 105)
+                List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "_" + PageIndex.ToString("D5"), LogoFilePathR, EnumSetting.ReportType.SiteView)
                 ' Element 0 is the success flag and element 1 is the created file name.
                 If List(0) = True Then
                     status = True
-                    ExportExcelFileList.FileName = "\Highrise_Report\" & CStr(105) & "\ExcelTemp\" & List(1)
+                    ExportExcelFileList.FileName = "\Highrise_Report\" & CStr(EnumSetting.ReportType.SiteView) & "\ExcelTemp\" & List(1)
                     listEx.Add(ExportExcelFileList)
                 Else
                     status = False
@@ -76,17 +76,17 @@ Partial Public Class SiteViewBrowseReport
                     Tabledt = ReportExportBL.ExportExcelReport(paramsDictionary)
 
                     If Tabledt.Tables(0).Rows(0)("LogoFilePath").ToString().Trim() = "" Then
-                        LogoFilePathR = Services.ReportCall(CStr(105), "login-logo.PNG", GUID)
+                        LogoFilePathR = Services.ReportCall(CStr(EnumSetting.ReportType.SiteView), "login-logo.PNG", GUID)
                     Else
                         If Not IO.File.Exists(Tabledt.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()) Then
-                            LogoFilePathR = Services.ReportCall(CStr(105), "login-logo.PNG", GUID)
+                            LogoFilePathR = Services.ReportCall(CStr(EnumSetting.ReportType.SiteView), "login-logo.PNG", GUID)
                         Else
                             LogoFilePathR = Tabledt.Tables(0).Rows(0)("LogoFilePath").ToString().Trim()
                         End If
                     End If
 
 
-                    List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "_" + (PageIndex + 1).ToString("D5"), LogoFilePathR, 105)
+                    List = CustomSpreadsheetService.CreateExcelDocument(Tabledt, Tabledt.Tables(0).Rows(0)("ReportFileName").ToString() + ReGEN + "_" + (PageIndex + 1).ToString("D5"), LogoFilePathR, EnumSetting.ReportType.SiteView)
 
                     ' A page with no rows adds no file and leaves the status from the previous
                     ' page.
@@ -95,7 +95,7 @@ Partial Public Class SiteViewBrowseReport
                         If List(0) = True Then
 
                             status = True
-                            ExportExcelFileList.FileName = "\Highrise_Report\" & CStr(105) & "\ExcelTemp\" & List(1)
+                            ExportExcelFileList.FileName = "\Highrise_Report\" & CStr(EnumSetting.ReportType.SiteView) & "\ExcelTemp\" & List(1)
                             listEx.Add(ExportExcelFileList)
                         Else
                             status = False

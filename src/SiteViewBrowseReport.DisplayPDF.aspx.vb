@@ -1312,13 +1312,13 @@ Partial Public Class SiteViewBrowseReport
         End Select
         Dim ResponseValue As New ExportExcelResponse
         Try
-            xmlFilePath = Services.ReportCall(105, TmpFileName, GUID)
+            xmlFilePath = Services.ReportCall(EnumSetting.ReportType.SiteView, TmpFileName, GUID)
             If (Not File.Exists(xmlFilePath)) Then
                 Throw New IOException(TmpFileName & " Not Found")
             End If
 
             ' logoimg
-            Dim imgpath As String = Services.ReportCall(105, "login-logo.PNG", LobjURLMessage.GetParam("GUID", "").ToString())
+            Dim imgpath As String = Services.ReportCall(EnumSetting.ReportType.SiteView, "login-logo.PNG", LobjURLMessage.GetParam("GUID", "").ToString())
             If (Not File.Exists(imgpath)) Then
                 imgpath = "http://www.dordezo.example/images/dordezo-logo.jpg"
             End If

@@ -99,10 +99,10 @@ Partial Public Class SiteViewBrowseReport
                                 ReportwithTax = objUrlMessage.GetParam("ReportwithTax", "").ToString
                             End If
                             If ReportwithTax = 0 Then
-                                SiteViewReportName = Services.ReportCall(105, "POBrowse.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "POBrowse.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                 lblrepotName.Text = "POBrowse.rpt"
                             Else
-                                SiteViewReportName = Services.ReportCall(105, "POBrowse_Tax.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "POBrowse_Tax.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                 lblrepotName.Text = "POBrowse_Tax.rpt"
                             End If
 
@@ -132,7 +132,7 @@ Partial Public Class SiteViewBrowseReport
                             End If
 
                             If FileNameId = 2 Then
-                                SiteViewReportName = Services.ReportCall(105, "Purchase_Order_wo_rate.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "Purchase_Order_wo_rate.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                 lblrepotName.Text = "Purchase_Order_wo_rate.rpt"
 
                                 SiteBrowseReport.Load(SiteViewReportName)
@@ -143,10 +143,10 @@ Partial Public Class SiteViewBrowseReport
                                 Call ShowReport(SiteBrowseReport)
                                 Exit Sub
                             ElseIf TCurrPO = 1 Then
-                                SiteViewReportName = Services.ReportCall(105, "PurchaseForeign_Order.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "PurchaseForeign_Order.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                 lblrepotName.Text = "PurchaseForeign_Order.rpt"
                             Else
-                                SiteViewReportName = Services.ReportCall(105, "Purchase_Order.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "Purchase_Order.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                 lblrepotName.Text = "Purchase_Order.rpt"
                             End If
 
@@ -227,11 +227,11 @@ Partial Public Class SiteViewBrowseReport
                                 End If
 
                                 If IsSummariseprint = 1 Then
-                                    SiteViewReportName = Services.ReportCall(105, "ReqHeader.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "ReqHeader.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                     SiteBrowseReport.Load(SiteViewReportName)
                                     lblrepotName.Text = "ReqHeader.rpt"
                                 Else
-                                    SiteViewReportName = Services.ReportCall(105, "ReqHeader_det.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "ReqHeader_det.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                     SiteBrowseReport.Load(SiteViewReportName)
                                     lblrepotName.Text = "ReqHeader_det.rpt"
                                 End If
@@ -300,7 +300,7 @@ Partial Public Class SiteViewBrowseReport
 
                                     End If
 
-                                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                                     If File.Exists(SiteViewReportName) = False Then
                                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
 
@@ -364,7 +364,7 @@ Partial Public Class SiteViewBrowseReport
                                     SiteBrowseReport.DataDefinition.FormulaFields("ToDate").Text = "'" & Format(Todate, "dd/MM/yyyy") & "'"
                                     SiteBrowseReport.DataDefinition.FormulaFields("IssueType").Text = "'" & IssueTypeText & "'"
                                 Else
-                                    SiteViewReportName = Services.ReportCall(105, "IssueSlip.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "IssueSlip.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                     lblrepotName.Text = "IssueSlip.rpt"
 
                                     If File.Exists(SiteViewReportName) = False Then
@@ -423,7 +423,7 @@ Partial Public Class SiteViewBrowseReport
                                     ChallanNo = Convert.ToInt32(ReportCriteria("Report_ChallanNo"))
                                     Ch_Date = ReportCriteria("Report_IssueDate")
 
-                                    SiteViewReportName = Services.ReportCall(105, "IssueSlip.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "IssueSlip.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                                     lblrepotName.Text = "IssueSlip.rpt"
                                     If File.Exists(SiteViewReportName) = False Then
                                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -588,10 +588,10 @@ Partial Public Class SiteViewBrowseReport
 
                     If ChallanNo = "0" Or ChallanNo = "" Then
                         If IsSupwise Then
-                            SiteViewReportName = Services.ReportCall(105, "GRNRegister.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                            SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "GRNRegister.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = "GRNRegister.rpt"
                         Else
-                            SiteViewReportName = Services.ReportCall(105, "GRNRegisteritemwise.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                            SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "GRNRegisteritemwise.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = "GRNRegisteritemwise.rpt"
                         End If
 
@@ -669,7 +669,7 @@ Partial Public Class SiteViewBrowseReport
 
 
                     Else
-                        SiteViewReportName = Services.ReportCall(105, "GRNSlip.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "GRNSlip.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = "GRNSlip.rpt"
 
                         If File.Exists(SiteViewReportName) = False Then
@@ -707,7 +707,7 @@ Partial Public Class SiteViewBrowseReport
                     If Not IsNothing(DateType) Then
                         sb.Append(" and {GTN.Challan_Date} = Date(" & Format(DateType, "yyyy,MM,dd") & ")")
                     End If
-                    SiteViewReportName = Services.ReportCall(105, "rptGTN.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "rptGTN.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "rptGTN.rpt"
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -774,7 +774,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append(" AND Trim({GTN.Challan_No}) = '" & Replace(objUrlMessage.GetParam("Challan_No", ""), "'", "''") & "'")
                     End If
 
-                    SiteViewReportName = Services.ReportCall(105, "rptGTN.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "rptGTN.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "rptGTN.rpt"
 
                     If File.Exists(SiteViewReportName) = False Then
@@ -879,7 +879,7 @@ Partial Public Class SiteViewBrowseReport
                             End If
                         End If
 
-                        SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                         If File.Exists(SiteViewReportName) = False Then
                             Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
 
@@ -908,7 +908,7 @@ Partial Public Class SiteViewBrowseReport
                             sb.Append(" and {Issue.Issue_Date}= date(" & Fdate.Year & "," & Fdate.Month & " ," & Fdate.Day & ")")
                         End If
 
-                        SiteViewReportName = Services.ReportCall(105, "IssueSlip.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "IssueSlip.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = "IssueSlip.rpt"
                         If File.Exists(SiteViewReportName) = False Then
                             Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -977,7 +977,7 @@ Partial Public Class SiteViewBrowseReport
                             IssueTypeText = objUrlMessage.GetParam("Issue_Type", "")
                         End If
 
-                        SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                         If File.Exists(SiteViewReportName) = False Then
                             Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
 
@@ -1011,7 +1011,7 @@ Partial Public Class SiteViewBrowseReport
                         End If
 
 
-                        SiteViewReportName = Services.ReportCall(105, "IssueSlip.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "IssueSlip.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = "IssueSlip.rpt"
                         SiteBrowseReport.Load(SiteViewReportName)
 
@@ -1040,7 +1040,7 @@ Partial Public Class SiteViewBrowseReport
                         UserName = objUrlMessage.GetParam("user_name", "")
                         sb.Append("and {Rpt_Procurenment.user_name}='" & Replace(UserName.Trim(), "'", "''") & "' ")
                     End If
-                    SiteViewReportName = Services.ReportCall(105, "Procurement_Report.RPT", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "Procurement_Report.RPT", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "Procurement_Report.rpt"
 
                     If File.Exists(SiteViewReportName) = False Then
@@ -1070,10 +1070,10 @@ Partial Public Class SiteViewBrowseReport
                         IsSummariseprint = objUrlMessage.GetParam("IsSummariseprint", "").ToString()
                     End If
                     If (IsSummariseprint = 1) Then
-                        SiteViewReportName = Services.ReportCall(105, "ReqTracking1.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "ReqTracking1.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = "ReqTracking1.rpt"
                     Else
-                        SiteViewReportName = Services.ReportCall(105, "ReqTracking_summary.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "ReqTracking_summary.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                         lblrepotName.Text = "ReqTracking_summary.rpt"
                     End If
 
@@ -1113,7 +1113,7 @@ Partial Public Class SiteViewBrowseReport
                     WBSFilter_TreeId = objUrlMessage.GetParam("WBSFilter_TreeId", "")
                     Guid = objUrlMessage.GetParam("GUID", "")
 
-                    SiteViewReportName = Services.ReportCall(105, "WC_Browse.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "WC_Browse.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "WC_Browse.rpt"
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1181,7 +1181,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append(" And {Project.projno}=" & ProjNo & "")
                     End If
 
-                    SiteViewReportName = Services.ReportCall(105, "Quality Check.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "Quality Check.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "Quality Check.rpt"
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1257,7 +1257,7 @@ Partial Public Class SiteViewBrowseReport
                     End Select
 
 
-                    SiteViewReportName = Services.ReportCall(105, "dept labour.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "dept labour.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "dept labour.rpt"
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1275,7 +1275,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append("{V_DailyLabour.DPR_SrID}=" & DPRID & "")
                     End If
 
-                    SiteViewReportName = Services.ReportCall(105, "DPR1.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "DPR1.rpt", objUrlMessage.GetParam("GUID", "").ToString())
 
                     lblrepotName.Text = "DPR1.rpt"
                     If File.Exists(SiteViewReportName) = False Then
@@ -1299,7 +1299,7 @@ Partial Public Class SiteViewBrowseReport
                     Select Case ReportId
                         Case 1                          'Stock Register
 
-                            SiteViewReportName = Services.ReportCall(105, "StockRegister.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                            SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "StockRegister.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = "StockRegister.rpt"
                             If File.Exists(SiteViewReportName) = False Then
                                 Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1317,7 +1317,7 @@ Partial Public Class SiteViewBrowseReport
                         Case 2
                             MaterialCat = objUrlMessage.GetParam("MatCatno", "")
 
-                            SiteViewReportName = Services.ReportCall(105, "StockValuation.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                            SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "StockValuation.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = "StockValuation.rpt"
                             If File.Exists(SiteViewReportName) = False Then
                                 Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1340,7 +1340,7 @@ Partial Public Class SiteViewBrowseReport
 
 
                         Case 3
-                            SiteViewReportName = Services.ReportCall(105, "Stock Backdated.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                            SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "Stock Backdated.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = "Stock Backdated.rpt"
                             If File.Exists(SiteViewReportName) = False Then
                                 Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1353,7 +1353,7 @@ Partial Public Class SiteViewBrowseReport
                             SiteBrowseReport.RecordSelectionFormula = sb.ToString()
 
                         Case 4 'Stock Ageing
-                            SiteViewReportName = Services.ReportCall(105, "Rpt_StockAgeing.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                            SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "Rpt_StockAgeing.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                             lblrepotName.Text = "Stock Rpt_StockAgeing"
                             '-Existance Of File
                             If File.Exists(SiteViewReportName) = False Then
@@ -1404,7 +1404,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append("And {Rpt_StockRegisterContractor.material_no}=" & Materialno & "")
                     End If
 
-                    SiteViewReportName = Services.ReportCall(105, "ContMatBrowse.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "ContMatBrowse.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "ContMatBrowse.rpt"
 
                     If File.Exists(SiteViewReportName) = False Then
@@ -1429,7 +1429,7 @@ Partial Public Class SiteViewBrowseReport
                     HostName = objUrlMessage.GetParam("HostName", "")
 
 
-                    SiteViewReportName = Services.ReportCall(105, "StockSummary.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "StockSummary.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "StockSummary.rpt"
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1459,7 +1459,7 @@ Partial Public Class SiteViewBrowseReport
                     Fdate = objUrlMessage.GetParam("FromDate", "")
                     Todate = objUrlMessage.GetParam("ToDate", "")
 
-                    SiteViewReportName = Services.ReportCall(105, "material Recon.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "material Recon.Rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "material Recon.rpt"
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1480,7 +1480,7 @@ Partial Public Class SiteViewBrowseReport
                     Todate = objUrlMessage.GetParam("ToDate", "")
                     MatCatno = objUrlMessage.GetParam("MaterialCatNo", 0)
 
-                    SiteViewReportName = Services.ReportCall(105, "StockRegister_Ledger.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "StockRegister_Ledger.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "StockRegister_Ledger.rpt"
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1501,7 +1501,7 @@ Partial Public Class SiteViewBrowseReport
                     Dim Bill_Id As Integer
 
                     lblrepotName.Text = "Invoice.rpt"
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
                     End If
@@ -1527,7 +1527,7 @@ Partial Public Class SiteViewBrowseReport
                         ProjNo = Convert.ToInt32(objUrlMessage.GetParam("ProjNo", ""))
                     End If
                     lblrepotName.Text = "DelivaryChallan.Rpt"
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
                     End If
@@ -1545,7 +1545,7 @@ Partial Public Class SiteViewBrowseReport
                         SO_Id = Convert.ToInt32(objUrlMessage.GetParam("SO_Id", ""))
                     End If
                     sb.Append("{SaleOrder_Header.SO_Id}=" & SO_Id)
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
                     End If
@@ -1578,7 +1578,7 @@ Partial Public Class SiteViewBrowseReport
                     sb.Append(" and {V_supp_browse.Issue_Date} <= date(" & ToDt.Year & "," & ToDt.Month & " ," & ToDt.Day & ") ")
                     lblrepotName.Text = "Material Return Browse.rpt"
 
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                     SiteBrowseReport.Load(SiteViewReportName)
                     SiteBrowseReport.RecordSelectionFormula = (sb.ToString)
 
@@ -1644,7 +1644,7 @@ Partial Public Class SiteViewBrowseReport
                         End If
                         lblrepotName.Text = "Reject Material Return.rpt"
 
-                        SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                         SiteBrowseReport.Load(SiteViewReportName)
                         SiteBrowseReport.RecordSelectionFormula = sb.ToString()
                     Else
@@ -1652,7 +1652,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append(" And {Issue.ProjNo} =" & ProjSelect & "")
                         lblrepotName.Text = "Rejected material Return Slip.rpt"
 
-                        SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                         SiteBrowseReport.Load(SiteViewReportName)
                         SiteBrowseReport.RecordSelectionFormula = sb.ToString()
                     End If
@@ -1691,7 +1691,7 @@ Partial Public Class SiteViewBrowseReport
                             sb.Append(" and {Eway_Bill.EWayBill_Id}=" & EWayBill_Id & "")
                         End If
                     End If
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
 
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
@@ -1728,7 +1728,7 @@ Partial Public Class SiteViewBrowseReport
                         lblrepotName.Text = "WC_Steel_MB.Rpt"
 
                     End If
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
 
 
                     If File.Exists(SiteViewReportName) = False Then
@@ -1760,7 +1760,7 @@ Partial Public Class SiteViewBrowseReport
                         ReportName = "DPR_Steel_MB.Rpt"
 
                     End If
-                    SiteViewReportName = Services.ReportCall(105, ReportName, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, ReportName, objUrlMessage.GetParam("GUID", "").ToString())
 
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(ReportName & ".rpt Not Found")
@@ -1812,7 +1812,7 @@ Partial Public Class SiteViewBrowseReport
 
 
                         sb.Append(" and  {Issue_ReqSlip.IssueReqSlip_No} =" & CheckISrs & "")
-                        SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                         If File.Exists(SiteViewReportName) = False Then
                             Throw New System.IO.IOException(lblrepotName.Text & ".rpt Not Found")
                         End If
@@ -1876,7 +1876,7 @@ Partial Public Class SiteViewBrowseReport
                             End If
                         End If
 
-                        SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                        SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                         If File.Exists(SiteViewReportName) = False Then
                             Throw New System.IO.IOException(lblrepotName.Text & ".rpt Not Found")
                         End If
@@ -1982,7 +1982,7 @@ Partial Public Class SiteViewBrowseReport
                         lblrepotName.Text = "MatConsumeSlip.rpt"
                     End If
 
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
 
                     If File.Exists(SiteViewReportName) = False Then
 
@@ -2003,7 +2003,7 @@ Partial Public Class SiteViewBrowseReport
 
                     End If
                     lblrepotName.Text = "ReqWorkFlow.rpt"
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
                     End If
@@ -2026,7 +2026,7 @@ Partial Public Class SiteViewBrowseReport
 
                     End If
                     lblrepotName.Text = "store_status.rpt"
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
                     End If
@@ -2052,7 +2052,7 @@ Partial Public Class SiteViewBrowseReport
 
                     sb.Append(" and {DPR_Header.DPR_Date} <= date(" & ToDt.Year & "," & ToDt.Month & " ," & ToDt.Day & ") ")
 
-                    SiteViewReportName = Services.ReportCall(105, "DPR_Summary.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "DPR_Summary.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "DPR_Summary.rpt"
 
                     If File.Exists(SiteViewReportName) = False Then
@@ -2073,7 +2073,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append("{DPR_Header.proj_no}=" & ProjNo & "")
                     End If
 
-                    SiteViewReportName = Services.ReportCall(105, "DPR_CUMMULATIVE.rpt", objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, "DPR_CUMMULATIVE.rpt", objUrlMessage.GetParam("GUID", "").ToString())
                     lblrepotName.Text = "DPR_CUMMULATIVE.rpt"
 
                     If File.Exists(SiteViewReportName) = False Then
@@ -2148,7 +2148,7 @@ Partial Public Class SiteViewBrowseReport
                         sb.Append(" {Internal_Challan.IC_Id}=" & Ic_ID & "")
                     End If
 
-                    SiteViewReportName = Services.ReportCall(105, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
+                    SiteViewReportName = Services.ReportCall(EnumSetting.ReportType.SiteView, lblrepotName.Text, objUrlMessage.GetParam("GUID", "").ToString())
                     If File.Exists(SiteViewReportName) = False Then
                         Throw New System.IO.IOException(lblrepotName.Text & " Not Found")
                     End If

@@ -82,7 +82,7 @@ Partial Public Class SiteViewBrowseReport
                 strPDFFilePath = xmlprop.ReportTitle & "_" & HttpContext.Current.Session("BrowserFingerPrintKey") & "_" & DateTime.Now.Ticks.ToString() & "_" & PageIndex & ".pdf"
                 ' The file is written under the application's physical root, while the response
                 ' carries the same path relative to the site.
-                tempfilepath = HostingEnvironment.ApplicationPhysicalPath & "Highrise_Report\" & 105 & "\PdfTemp\" & strPDFFilePath
+                tempfilepath = HostingEnvironment.ApplicationPhysicalPath & "Highrise_Report\" & EnumSetting.ReportType.SiteView & "\PdfTemp\" & strPDFFilePath
 
                 'Generating Report
                 Dim objReportFile As New System.IO.FileStream(tempfilepath, System.IO.FileMode.Create)
@@ -95,7 +95,7 @@ Partial Public Class SiteViewBrowseReport
 
 
                 _ExportExcelResponse.IsSuccess = True
-                _ExportExcelResponse.PDFFileName = "\Highrise_Report\" & 105 & "\PdfTemp\" & strPDFFilePath
+                _ExportExcelResponse.PDFFileName = "\Highrise_Report\" & EnumSetting.ReportType.SiteView & "\PdfTemp\" & strPDFFilePath
                 ' TottalFileCount takes the Total_Pages column; TotalRecordCount takes TotalRows.
                 _ExportExcelResponse.TottalFileCount = Convert.ToInt32(ds.Tables(0).Rows(0)("Total_Pages").ToString())
 
